@@ -30,7 +30,7 @@ Public Class Main
                         Else
                             XmlOK = False
                         End If
-                        If Zip_DestFile <> "" Then
+                        If XmlOK AndAlso Zip_DestFile <> "" Then
                             XmlOK = True
                             Zip.DestFile = Zip_DestFile
                         Else
@@ -51,7 +51,7 @@ Public Class Main
                         Else
                             XmlOK = False
                         End If
-                        If Unzip_SourceFile <> "" Then
+                        If XmlOK AndAlso Unzip_SourceFile <> "" Then
                             ' The source archive must exist, but the destination folder only has
                             ' to be non-empty.
                             If File.Exists(Unzip_SourceFile) Then
@@ -72,9 +72,13 @@ Public Class Main
                         End If
 
                     Case "Content"
-                        ' No response is written here. getZipContent receives the GUID and request
-                        ' path itself.
-                        ZipContent.getZipContent(Unzip_SourceFile, GUID, XML_File)
+                        ' Only a failure is answered here. getZipContent receives the GUID and request
+                        ' path itself and writes the entry list.
+                        Try
+                            ZipContent.getZipContent(Unzip_SourceFile, GUID, XML_File)
+                        Catch ex As Exception
+                            WriteResponseXML(New List(Of ErrorList) From {New ErrorList With {.Nr = 4, .Msg = ex.Message}}, Nothing)
+                        End Try
 
                     Case "CheckZipFile"
                         Dim list As New List(Of ErrorList)

@@ -104,27 +104,30 @@ Module ZipContent
            End If
 
 
+           Dim Extracted As New List(Of String)
            Using zip As ZipFile = ZipFile.Read(FileName)
-               For Each entry As ZipEntry In zip.Entries
-                   ' Entries whose path would leave Temp are still decompressed, but only into
-                   ' Stream.Null, so CRC and read errors still show up while nothing is written
-                   ' outside Temp.
-                   If IsInsideFolder(oD_PP.FullName & "\Temp", entry.FileName) Then
-                       ' A file of the same name already in Temp is overwritten here and then
-                       ' removed by the next loop.
-                       entry.Extract(oD_PP.FullName & "\Temp", ExtractExistingFileAction.OverwriteSilently)
-                   Else
-                       entry.Extract(Stream.Null)
-                   End If
-               Next
+               Try
+                   For Each entry As ZipEntry In zip.Entries
+                       ' Entries whose path would leave Temp, or whose file already exists there, are
+                       ' still decompressed, but only into Stream.Null, so CRC and read errors still
+                       ' show up while nothing outside Temp or already in it is written.
+                       If IsInsideFolder(oD_PP.FullName & "\Temp", entry.FileName) AndAlso File.Exists(oD_PP.FullName & "\Temp\" & entry.FileName) = False Then
+                           Extracted.Add(entry.FileName)
+                           entry.Extract(oD_PP.FullName & "\Temp", ExtractExistingFileAction.OverwriteSilently)
+                       Else
+                           entry.Extract(Stream.Null)
+                       End If
+                   Next
 
-               ' Second pass removes only the extracted files; folders created by extraction stay
-               ' in Temp.
-               For Each entry As ZipEntry In zip.Entries
-                   If IsInsideFolder(oD_PP.FullName & "\Temp", entry.FileName) AndAlso File.Exists(oD_PP.FullName & "\Temp\" & entry.FileName) = True Then
-                       File.Delete(oD_PP.FullName & "\Temp\" & entry.FileName)
-                   End If
-               Next
+               Finally
+                   ' Second pass removes only the files the first pass extracted, also after an
+                   ' error; folders created by extraction stay in Temp.
+                   For Each entry As ZipEntry In zip.Entries
+                       If Extracted.Contains(entry.FileName) AndAlso File.Exists(oD_PP.FullName & "\Temp\" & entry.FileName) = True Then
+                           File.Delete(oD_PP.FullName & "\Temp\" & entry.FileName)
+                       End If
+                   Next
+               End Try
            End Using
            Try
                Dim xmlData As System.IO.FileInfo = New System.IO.FileInfo(XML_File)

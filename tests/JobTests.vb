@@ -105,11 +105,25 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub ZipAndUnZip_EmptyFieldGetsNoResponseAndStays()
+        Assert.Null(Run($"<Action>Zip</Action><Zip_SourceFiles></Zip_SourceFiles><Zip_DestFile>{Data}/out.zip</Zip_DestFile>"))
+        Assert.True(File.Exists(RequestFile))
+        Assert.Null(Run($"<Action>UnZip</Action><Unzip_SourceFile>{MakeZip("in.zip", "a.txt", "alpha")}</Unzip_SourceFile><Unzip_DestFolder></Unzip_DestFolder>"))
+        Assert.True(File.Exists(RequestFile))
+    End Sub
+
+    <Fact>
     Public Sub Content_ListsEveryEntrySplitAtTheLastSlash()
         Dim zipPath As String = MakeZip("in.zip", "a.txt", "alpha", "docs/", "", "docs/b.txt", "beta!")
         Dim rows = Run($"<Action>Content</Action><Unzip_SourceFile>{zipPath}</Unzip_SourceFile>").Elements("FileInfo").
             Select(Function(r) r.Element("Filename").Value & "|" & r.Element("FilePath").Value & "|" & r.Element("FileOriginalSize").Value & "|" & r.Element("FileZipSize").Value)
         Assert.Equal({"a.txt||5|5", "|docs/|0|0", "b.txt|docs/|5|5"}, rows)
+        Assert.False(File.Exists(RequestFile))
+    End Sub
+
+    <Fact>
+    Public Sub Content_MissingArchiveGives4()
+        Assert.Equal("4", ErrNr($"<Action>Content</Action><Unzip_SourceFile>{Data}/missing.zip</Unzip_SourceFile>"))
         Assert.False(File.Exists(RequestFile))
     End Sub
 
