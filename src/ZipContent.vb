@@ -104,7 +104,7 @@ Module ZipContent
            End If
 
 
-           Dim Extracted As New List(Of String)
+           Dim Extracted As New HashSet(Of String)
            Using zip As ZipFile = ZipFile.Read(FileName)
                Try
                    For Each entry As ZipEntry In zip.Entries
