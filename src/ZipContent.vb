@@ -8,7 +8,7 @@ Module ZipContent
    Sub getZipContent(ByVal FileName As String, ByVal GUID As String, ByVal XML_File As String)
 
        Dim oList As New List(Of InfoList)
-       Dim dantest As New DataSet("ZipContent")
+       Dim dataset As New DataSet("ZipContent")
 
        Using zip As ZipFile = ZipFile.Read(FileName)
            For Each entry As ZipEntry In zip.Entries
@@ -48,7 +48,7 @@ Module ZipContent
        dTable.Columns.Add(dcFileZipSize)
        dTable.Columns.Add(dcFilePath)
 
-       dantest.Tables.Add(dTable)
+       dataset.Tables.Add(dTable)
 
        For Each oliste As InfoList In oList
            Dim dRow As DataRow = dTable.NewRow
@@ -68,7 +68,7 @@ Module ZipContent
        Dim oD_P As DirectoryInfo = oSI.Parent
        Dim oD_PP As DirectoryInfo = oD_P.Parent
 
-       dantest.WriteXml(oD_PP.FullName & "\Temp\" & "ResponseNetApp_" & GUID & ".xml")
+       dataset.WriteXml(oD_PP.FullName & "\Temp\" & "ResponseNetApp_" & GUID & ".xml")
 
        'Existing XML-Files delete
        Try
