@@ -50,14 +50,14 @@ Module ZipContent
 
        dataset.Tables.Add(dTable)
 
-       For Each oliste As InfoList In oList
+       For Each oInfo As InfoList In oList
            Dim dRow As DataRow = dTable.NewRow
 
-           dRow.Item("Filename") = oliste.Filename
-           dRow.Item("FileDateTime") = oliste.FileDateTime
-           dRow.Item("FileOriginalSize") = oliste.FileOriginalSize
-           dRow.Item("FileZipSize") = oliste.FileZipSize
-           dRow.Item("FilePath") = oliste.FilePath
+           dRow.Item("Filename") = oInfo.Filename
+           dRow.Item("FileDateTime") = oInfo.FileDateTime
+           dRow.Item("FileOriginalSize") = oInfo.FileOriginalSize
+           dRow.Item("FileZipSize") = oInfo.FileZipSize
+           dRow.Item("FilePath") = oInfo.FilePath
 
            dTable.Rows.Add(dRow)
        Next
