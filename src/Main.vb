@@ -21,12 +21,10 @@ Public Class Main
                 Select Case Action
                     Case "Zip"
                         Dim Zip As New Zip
-                        Dim arrString() As String
                         If Zip_SourceFiles <> "" Then
                             ' Source paths are separated by semicolons.
-                            arrString = Zip_SourceFiles.Split(";"c)
                             XmlOK = True
-                            Zip.Files = arrString
+                            Zip.Files = Zip_SourceFiles.Split(";"c)
                         Else
                             XmlOK = False
                         End If
@@ -81,9 +79,7 @@ Public Class Main
                         End Try
 
                     Case "CheckZipFile"
-                        Dim list As New List(Of ErrorList)
-                        list = ZipContent.CheckZipFile(Unzip_SourceFile, GUID, XML_File)
-                        WriteResponseXML(list, Nothing)
+                        WriteResponseXML(ZipContent.CheckZipFile(Unzip_SourceFile, GUID, XML_File), Nothing)
                 End Select
 
             End If
