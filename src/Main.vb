@@ -123,7 +123,7 @@ Public Class Main
         End Try
     End Sub
 
-    Private Function GetCommandLines()
+    Private Function GetCommandLines() As Boolean
         Dim CheckNo As Boolean = False
         Try
             ' Only the first argument after the executable path is used. With no arguments,
