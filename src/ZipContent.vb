@@ -122,9 +122,9 @@ Module ZipContent
                Finally
                    ' Second pass removes only the files the first pass extracted, also after an
                    ' error; folders created by extraction stay in Temp.
-                   For Each entry As ZipEntry In zip.Entries
-                       If Extracted.Contains(entry.FileName) AndAlso File.Exists(oD_PP.FullName & "\Temp\" & entry.FileName) = True Then
-                           File.Delete(oD_PP.FullName & "\Temp\" & entry.FileName)
+                   For Each sName As String In Extracted
+                       If File.Exists(oD_PP.FullName & "\Temp\" & sName) = True Then
+                           File.Delete(oD_PP.FullName & "\Temp\" & sName)
                        End If
                    Next
                End Try
